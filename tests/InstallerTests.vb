@@ -47,8 +47,12 @@
         Return xml.Root.Element(section).Elements("add").Single(Function(e) e.Attributes().First().Value = name).Attribute(attribute).Value
     End Function
 
+    Private Function QueueFile(ByVal number As Integer) As String
+        Return Path.Combine(RunFolder, "queues", "private%24%5C" & Name.ToLowerInvariant() & "%20" & number & ".queue")
+    End Function
+
     Private Function Queue(ByVal number As Integer) As String()
-        Return File.ReadAllLines(Path.Combine(RunFolder, "queues", "private%24%5C" & Name.ToLowerInvariant() & "%20" & number & ".queue"))
+        Return File.ReadAllLines(QueueFile(number))
     End Function
 
     <Test> Public Sub CreatesTheDatabaseWithItsScriptsAndGrants()
@@ -82,8 +86,7 @@
 
     <Test> Public Sub LeavesQueuesThatExist()
         Install()
-        Dim file = Path.Combine(RunFolder, "queues", "private%24%5C" & Name.ToLowerInvariant() & "%202.queue")
-        IO.File.WriteAllLines(file, {"Path=.\private$\" & Name & " 2", "Label=kept"})
+        File.WriteAllLines(QueueFile(2), {"Path=.\private$\" & Name & " 2", "Label=kept"})
         Install("dbname=" & Name & " again")
         Assert.That(Queue(2), [Is].EqualTo({"Path=.\private$\" & Name & " 2", "Label=kept"}))
     End Sub
