@@ -150,22 +150,22 @@ Module SqlServer
         s.Write(BitConverter.GetBytes(count))
     End Sub
 
-    Private Function Unbracket(ByVal name As String) As String
-        Return name.Replace("]]", "]")
+    ' The bracketed name in a batch that is just "<command> [name]", or Nothing.
+    Private Function NameAfter(ByVal command As String, ByVal sql As String) As String
+        Dim m = Regex.Match(sql, "^\s*" & command & "\s+\[((?:[^\]]|\]\])+)\]\s*;?\s*$", RegexOptions.IgnoreCase)
+        Return If(m.Success, m.Groups(1).Value.Replace("]]", "]"), Nothing)
     End Function
 
     ' Runs one batch in the given database; "use" changes it. Returns the rows affected.
     Private Function Execute(ByVal sql As String, ByRef database As String) As Integer
-        Dim m = Regex.Match(sql, "^\s*use\s+\[((?:[^\]]|\]\])+)\]\s*;?\s*$", RegexOptions.IgnoreCase)
-        If m.Success Then
-            Dim name = Unbracket(m.Groups(1).Value)
+        Dim name = NameAfter("use", sql)
+        If name IsNot Nothing Then
             If Not File.Exists(DbFile(name)) Then Throw New SqlError(911, "Database '" & name & "' does not exist. Make sure that the name is entered correctly.")
             database = name
             Return 0
         End If
-        m = Regex.Match(sql, "^\s*CREATE\s+DATABASE\s+\[((?:[^\]]|\]\])+)\]\s*;?\s*$", RegexOptions.IgnoreCase)
-        If m.Success Then
-            Dim name = Unbracket(m.Groups(1).Value)
+        name = NameAfter("CREATE\s+DATABASE", sql)
+        If name IsNot Nothing Then
             If File.Exists(DbFile(name)) Then Throw New SqlError(1801, "Database '" & name & "' already exists. Choose a different database name.")
             Using created As New SqliteConnection("Data Source=" & DbFile(name))
                 created.Open()
