@@ -191,7 +191,8 @@ Module SqlServer
         Dim statement As New Regex("\G\s*(?:DECLARE\s+@\w+\s+\w+|SELECT\s+(?<var>@\w+)\s*=\s*(?<value>" & Literal & ")|EXEC(?:UTE)?\s+(?<proc>\w+)(?:\s+(?<arg>" & Literal & ")(?:\s*,\s*(?<arg>" & Literal & "))*)?)\s*;?", RegexOptions.IgnoreCase)
         Dim variables As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
         Dim position = 0
-        While position < sql.Trim().Length
+        Dim length = sql.TrimEnd().Length
+        While position < length
             Dim m = statement.Match(sql, position)
             If Not m.Success OrElse m.Length = 0 Then Throw New SqlError(102, "Incorrect syntax near '" & sql.Substring(position).Trim() & "'.")
             position = m.Index + m.Length
