@@ -81,6 +81,7 @@ Imports System.Messaging
 
             textStreamReader = New StreamReader(sourceStream)
             strSql = textStreamReader.ReadToEnd()
+            textStreamReader.Close()
         Catch ex As Exception
             MsgBox("In GetSQL: " + ex.Message)
             Throw ex
@@ -95,11 +96,11 @@ Imports System.Messaging
         masterConnection.ConnectionString = "server=localhost;Trusted_Connection=true"
 
         oSqlCommand.Connection.Open()
-        ' Switches to the target database so the script runs there; callers pass "master" for
-        ' database creation and login grants.
-        oSqlCommand.Connection.ChangeDatabase(DatabaseName)
-
         Try
+            ' Switches to the target database so the script runs there; callers pass "master" for
+            ' database creation and login grants.
+            oSqlCommand.Connection.ChangeDatabase(DatabaseName)
+
             oSqlCommand.ExecuteNonQuery()
 
         Finally
@@ -216,8 +217,8 @@ Imports System.Messaging
         masterConnection.ConnectionString = "server=" + ServerName + ";" + _
                     "Trusted_Connection=true"
         command.Connection.Open()
-        command.Connection.ChangeDatabase(DatabaseName)
         Try
+            command.Connection.ChangeDatabase(DatabaseName)
             command.ExecuteNonQuery()
         Finally
             command.Connection.Close()
