@@ -313,17 +313,17 @@ Imports System.Messaging
 
     Protected Sub ModifyWebConfig(ByVal strServerName As String, ByVal strDatabaseName As String)
 
-        Dim executionPath As Assembly = Assembly.GetExecutingAssembly()
+        Dim asm As Assembly = Assembly.GetExecutingAssembly()
         ' web.config is expected in the same folder as Installer.dll.
-        Dim SourcePath As FileInfo = New FileInfo(executionPath.Location.Replace("Installer.dll", "web.config"))
-        If Not SourcePath.Exists Then
+        Dim fiCfg As FileInfo = New FileInfo(asm.Location.Replace("Installer.dll", "web.config"))
+        If Not fiCfg.Exists Then
             Throw New InstallException("Missing web.config file")
         End If
 
         Dim xmlDoc As XmlDocument = New XmlDocument
         ' With no resolver, the load fetches no external DTDs or entities.
         xmlDoc.XmlResolver = Nothing
-        xmlDoc.Load(SourcePath.FullName)
+        xmlDoc.Load(fiCfg.FullName)
 
         Dim node As XmlNode
         Dim bFoundServerName As Boolean = False
@@ -346,7 +346,7 @@ Imports System.Messaging
         If Not bFoundServerName Then
             Throw New InstallException("Config file did not contain a ServerName section")
         End If
-        xmlDoc.Save(SourcePath.FullName)
+        xmlDoc.Save(fiCfg.FullName)
 
     End Sub
 
